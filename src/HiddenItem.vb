@@ -1,5 +1,38 @@
 Imports System.IO
 
+''' <summary>
+''' The common header of a shell item extension block, which every block type inherits.
+''' </summary>
+''' <remarks>
+''' The header is 8 bytes, little-endian: the block size (UInt16, the whole block, header and
+''' 2-byte tail included), the version (UInt16) and the signature (0xBEEF00nn, 4 bytes).
+''' </remarks>
+Public Class HiddenItem
+
+    Public Property IsValid As Boolean
+    Public Property BlockOffset As Long
+    Public Property BlockSize As UInt16
+    Public Property Version As UInt16
+    Public Property OffsetCheck As UInt16
+
+    ''' <summary>
+    ''' Reads the common header from the reader's position. Nothing is caught here: the
+    ''' subclasses turn a failed read into IsValid = False.
+    ''' </summary>
+    Public Overridable Sub ReadFrom(reader As BinaryReader)
+        BlockOffset = reader.BaseStream.Position
+        BlockSize = reader.ReadUInt16
+        Version = reader.ReadUInt16
+        reader.ReadUInt32() 'Signature
+        IsValid = True
+    End Sub
+
+    Public Overridable Function TryRead() As Boolean
+        Return IsValid
+    End Function
+
+End Class
+
 #Region "Items stored in the ItemPos area"
 
 ''' <summary>
