@@ -6,11 +6,7 @@ Public Class HiddenItem29 : Inherits HiddenItem
     ''' This test always returns true.
     ''' </summary>
     Public Overrides Function TryRead() As Boolean
-        Try
-            Return True
-        Catch ex As Exception
-            Return False
-        End Try
+        Return True
     End Function
 
 End Class
